@@ -286,16 +286,3 @@ Public Class BLTMod
     End Sub
 End Class
 
-''' <summary>
-''' NotLoaded is never produced by BLTMod.ModState.
-''' </summary>
-Public Enum ModState
-    NotLoaded
-    Managed
-    PartiallyManaged
-    Unmanaged
-    MissingDependencies
-    Broken
-    UpdateAvailable
-    ReadyToInstall
-End Enum

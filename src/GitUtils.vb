@@ -32,9 +32,7 @@ Public Class GitUtils
     End Function
 
     Private Shared Function GetCloneOptions(credentialsHandler As CredentialsHandler) As CloneOptions
-        Return New CloneOptions() With {
-            .CredentialsProvider = credentialsHandler
-        }
+        Return New CloneOptions(New FetchOptions With {.CredentialsProvider = credentialsHandler})
     End Function
 
     Private Shared Function GetFetchOptions(credentialsHandler As CredentialsHandler) As FetchOptions

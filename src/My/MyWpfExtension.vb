@@ -46,7 +46,6 @@ Module MyWpfExtension
     End Property
     
    <EditorBrowsable(EditorBrowsableState.Never)> _
-    <Global.Microsoft.VisualBasic.MyGroupCollection("System.Windows.Window", "Create__Instance__", "Dispose__Instance__", "My.MyWpfExtenstionModule.Windows")> _
     Friend NotInheritable Class MyWindows
 
    ''' <summary>
