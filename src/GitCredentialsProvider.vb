@@ -38,8 +38,10 @@ Partial Public Class GitCredentialsProvider : Inherits ThreadedViewModel
                 currentCredentials.Username = cachedReturnValue.Username
                 currentCredentials.Password = cachedReturnValue.Password
             Else
-                Dim dialog = New GitCredentialsDialog(url, currentCredentials.Username)
-                If dialog.ShowDialog = True Then
+                ' libgit2 calls this on the thread that fetches, often a worker thread, so the dialog
+                ' is made and shown on the UI thread.
+                Dim dialog = My.Application.Dispatcher.Invoke(Function() New GitCredentialsDialog(url, currentCredentials.Username))
+                If My.Application.Dispatcher.Invoke(Function() dialog.ShowDialog) = True Then
                     currentCredentials.Username = dialog.Username
                     currentCredentials.Password = dialog.Password
                     If dialog.Save = True Then
