@@ -285,4 +285,3 @@ Public Class BLTMod
         Next
     End Sub
 End Class
-
