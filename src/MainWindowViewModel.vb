@@ -27,6 +27,8 @@ Public Class MainWindowViewModel
         ' Raised on the thread that changed IsBusy, so handlers that touch the UI must marshal to
         ' the dispatcher themselves.
         RaiseEvent BackgroundThreadChanged(ModManager.IsBusy)
+        OnPropertyChanged(NameOf(IsBLTSelectedAndNotBusy))
+        OnPropertyChanged(NameOf(IsGitSelectedAndNotBusy))
     End Sub
 
     Private Sub SelectedBLTUpdates_CollectionChanged(sender As Object, e As Specialized.NotifyCollectionChangedEventArgs)
@@ -63,8 +65,7 @@ Public Class MainWindowViewModel
 
     Public ReadOnly Property IsBLTSelectedAndNotBusy As Boolean
         Get
-            ' Selection changes and the setter raise this property. A busy-state change is
-            ' reported through BackgroundThreadChanged instead.
+            ' Selection changes, the setter and every IsBusy change of the manager raise this property.
             Return _SelectedBLTUpdates IsNot Nothing AndAlso _SelectedBLTUpdates.Count > 0 AndAlso ModManager IsNot Nothing AndAlso Not ModManager.IsBusy
         End Get
     End Property
