@@ -9,11 +9,11 @@ Friend Module Constants
     ''' <summary>
     ''' The mod identifier is appended right after the trailing equals sign.
     ''' </summary>
-    Public Const UPDATES_API_PATH As String = "http://api.paydaymods.com/updates/retrieve/?mod[0]="
+    Public Const UPDATES_API_PATH As String = "https://api.paydaymods.com/updates/retrieve/?mod[0]="
     ''' <summary>
     ''' The trailing slash lets an identifier be appended as the final path segment.
     ''' </summary>
-    Public Const UPDATES_DOWNLOAD_URL As String = "http://download.paydaymods.com/download/latest/"
+    Public Const UPDATES_DOWNLOAD_URL As String = "https://download.paydaymods.com/download/latest/"
     Public Const PD2_APPID As Integer = 218620
 
     Public Const PD2_FOLDER As String = "PAYDAY 2"

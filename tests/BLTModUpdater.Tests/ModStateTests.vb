@@ -36,8 +36,8 @@ Public Class ModStateTests
         Assert.Equal(ModUpdateInfoState.Unmanaged, infos("crit").UpdateState)
         Assert.True(infos("plain").Managed)
         ' Without host URLs the public service's are built from the identifier.
-        Assert.Equal("http://api.paydaymods.com/updates/retrieve/?mod[0]=main", infos("main").RequestURL)
-        Assert.Equal("http://download.paydaymods.com/download/latest/main", infos("main").DownloadURL)
+        Assert.Equal("https://api.paydaymods.com/updates/retrieve/?mod[0]=main", infos("main").RequestURL)
+        Assert.Equal("https://download.paydaymods.com/download/latest/main", infos("main").DownloadURL)
     End Sub
 
     <Fact>
