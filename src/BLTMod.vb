@@ -233,6 +233,13 @@ Public Class BLTMod
 
         End Using
 
+        ' An empty mod.txt or a JSON null parses to Nothing without an error; the mod is ignored
+        ' like one with invalid json.
+        If ModTxt Is Nothing Then
+            Broken = True
+            Return False
+        End If
+
         ' Existing update infos are replaced only when mod.txt lists updates. Otherwise entries
         ' from an earlier load stay.
         If ModTxt.Updates IsNot Nothing Then

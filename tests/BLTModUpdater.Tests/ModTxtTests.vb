@@ -11,7 +11,8 @@ Public Class ModTxtTests
     Public Sub LoadModTxtReadsNameAuthorUpdatesAndDependencies()
         Dim bltMod = Game.AddMod("MyMod", "{ ""name"" : ""My Mod"", ""author"" : ""Someone"",
             ""updates"" : [ { ""identifier"" : ""mymod"" } ],
-            ""dependencies"" : [ ""libmod"", ""othermod"" ] }")
+            ""dependencies"" : [ ""libmod"", ""othermod"" ],
+            ""persist_scripts"" : [ { ""global"" : ""MyModLoaded"", ""script_path"" : ""persist.lua"" } ] }")
 
         Assert.True(bltMod.LoadModTxt())
 
@@ -24,6 +25,7 @@ Public Class ModTxtTests
         Assert.Equal({"libmod", "othermod"}, bltMod.Dependencies.ToArray())
         Assert.True(bltMod.HasDependencies)
         Assert.Equal(ModState.Managed, bltMod.ModState)
+        Assert.Equal("MyModLoaded", bltMod.ModTxt.PersistScripts.Single().Global)
     End Sub
 
     <Fact>
@@ -45,6 +47,11 @@ Public Class ModTxtTests
 
         Assert.Equal(ModState.Broken, bltMod.ModState)
         Assert.Equal("Bad", bltMod.Name)
+
+        ' A JSON null reads without an error but holds no mod.
+        Dim nullMod = Game.AddMod("Null", "null")
+        Assert.False(nullMod.LoadModTxt())
+        Assert.Equal(ModState.Broken, nullMod.ModState)
     End Sub
 
     <Fact>
