@@ -239,7 +239,7 @@ Partial Public Class BLTModManager
 				Dim modPath As String = Path.Combine(ModsDirectory, modRelated)
 				If InstalledMods.ContainsKey(modPath) Then
 					Dim bltMod = InstalledMods(modPath)
-					If bltMod.Dependencies.Contains(update.Identifier) Then bltMod.MissingDependencies = update.UpdateState.Equals(BLTUpdateState.Required)
+					If bltMod.Dependencies.Contains(update.Identifier) Then bltMod.MissingDependencies = bltMod.Dependencies.Any(Function(d) ManagedUpdates.ContainsKey(d) AndAlso ManagedUpdates(d).UpdateState.Equals(BLTUpdateState.Required))
 					If bltMod.UpdateInfos.ContainsKey(update.Identifier) Then
 						bltMod.SetReadyToInstallByIdentifier(update.Identifier, update.UpdateState.Equals(BLTUpdateState.ReadyToInstall))
 						bltMod.SetUpdateAvailableByIdentifier(update.Identifier, update.UpdateState.Equals(BLTUpdateState.UpdateAvailable))

@@ -215,10 +215,10 @@ Public Class BLTUpdate : Inherits ViewModel
                     Try
                         Logger.Error(ex, $"Failed: {ex.Message}")
                         Logger.Info("Rolling back ...")
-                        FSUtils.Copy(temp, Path, IsDir, False)
+                        FSUtils.Copy(temp, Path, IsDir, True)
                         FSUtils.Delete(temp, IsDir)
                     Catch exRB As Exception
-                        Throw
+                        Logger.Error(exRB, $"Rollback failed: {exRB.Message}")
                     End Try
                     Throw
                 End Try

@@ -133,6 +133,32 @@ Public Class BLTUpdateTests
     End Sub
 
     <Fact>
+    Public Sub ARecheckedInstalledDependencyKeepsAnotherMissingOneShown()
+        ' "other" is served but not installed, so as a dependency it is Required; "mymod" is installed.
+        File.Copy(Path.Combine(Served, "mymod.zip"), Path.Combine(Served, "other.zip"))
+        Dim installed = InstalledUpdate()
+        Dim missing = DependencyUpdate("other")
+        Dim needy = Game.AddMod("Needy", "{ ""name"" : ""Needy"", ""dependencies"" : [ ""other"", ""mymod"" ] }")
+        Assert.True(needy.LoadModTxt())
+        Dim manager As New BLTModManager(Game.Mods, Game.Downloads, Game.Root, Game.Temp)
+        ' Wired as LoadModUpdates and LoadModDependencies do, without the public service they name.
+        manager.InstalledMods.Add(Path.Combine(Game.Mods, "Needy"), needy)
+        For Each update In {missing, installed}
+            update.Required = True
+            update.RelatedMods.Add("Needy", "Needy")
+            manager.ManagedUpdates.Add(update.Identifier, update)
+        Next
+
+        manager.CheckForUpdatesBLTAsync(True)
+        manager.UpdateAsync({installed})
+        manager.Dispose()
+
+        Assert.Equal(BLTUpdateState.Required, missing.UpdateState)
+        Assert.Equal(BLTUpdateState.UpToDate, installed.UpdateState)
+        Assert.True(needy.MissingDependencies)
+    End Sub
+
+    <Fact>
     Public Sub ManagerUpdateAsyncInstallsAndRechecks()
         Dim update = InstalledUpdate()
         Dim manager As New BLTModManager(Game.Mods, Game.Downloads, Game.Root, Game.Temp)
