@@ -47,6 +47,9 @@ Partial Public Class GitCredentialsProvider : Inherits ThreadedViewModel
                     If dialog.Save = True Then
                         Me.CredentialsCache.Add(url, New GitCredentials With {.Username = currentCredentials.Username, .URL = url, .Password = currentCredentials.Password})
                     End If
+                Else
+                    ' A cancelled dialog returns Nothing, so git stops asking and the fetch fails.
+                    Return Nothing
                 End If
             End If
 

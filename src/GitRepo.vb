@@ -148,7 +148,7 @@ Public Class GitRepo : Inherits ViewModel
 
                     Dim pull As MergeResult = GitUtils.Pull(CredentialsHandler, repo, _GitName, _GitMail)
                     Select Case pull.Status
-                        Case MergeStatus.Conflicts : Logger.Warn($"Repo {Me.Path} in a conflicted state by merge. please merge/commit manually")
+                        Case MergeStatus.Conflicts : Logger.Warn($"Repo {Me.Path} in a conflicted state by merge. please merge/commit manually") : Return False
                         Case MergeStatus.FastForward : Logger.Info($"Performed fast-forward merge.")
                         Case MergeStatus.NonFastForward : Logger.Info($"Performed merge with commit.")
                         Case MergeStatus.UpToDate : Logger.Info($"Up-To-Date.")
