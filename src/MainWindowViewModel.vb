@@ -125,7 +125,10 @@ Public Class MainWindowViewModel
         End Get
 
         Set
+            ' The selection handler moves from the old collection to the new one.
+            If _SelectedBLTUpdates IsNot Nothing Then RemoveHandler _SelectedBLTUpdates.CollectionChanged, AddressOf SelectedBLTUpdates_CollectionChanged
             SetField(_SelectedBLTUpdates, Value, NameOf(SelectedBLTUpdates))
+            If _SelectedBLTUpdates IsNot Nothing Then AddHandler _SelectedBLTUpdates.CollectionChanged, AddressOf SelectedBLTUpdates_CollectionChanged
             ' Raised even when SetField saw the same instance and raised nothing, so the flag is
             ' always re-evaluated.
             OnPropertyChanged(NameOf(IsBLTSelectedAndNotBusy))
@@ -139,7 +142,9 @@ Public Class MainWindowViewModel
         End Get
 
         Set
+            If _SelectedGitUpdates IsNot Nothing Then RemoveHandler _SelectedGitUpdates.CollectionChanged, AddressOf SelectedGitUpdates_CollectionChanged
             SetField(_SelectedGitUpdates, Value, NameOf(SelectedGitUpdates))
+            If _SelectedGitUpdates IsNot Nothing Then AddHandler _SelectedGitUpdates.CollectionChanged, AddressOf SelectedGitUpdates_CollectionChanged
             OnPropertyChanged(NameOf(IsGitSelectedAndNotBusy))
         End Set
     End Property

@@ -108,7 +108,13 @@ Module MyWpfExtension
                 ' Marks T as under construction before its constructor runs, so a reentrant read
                 ' from that constructor reaches the check above.
                 s_WindowBeingCreated.Add(GetType(T), Nothing)
-                Return New T()
+                Try
+                    Return New T()
+                Finally
+                    ' Unmarked once the constructor returns or throws, so a later read can create a
+                    ' fresh window.
+                    s_WindowBeingCreated.Remove(GetType(T))
+                End Try
             Else
                 Return Instance
             End If
