@@ -60,7 +60,7 @@ Public Class Application
     Next
 
     Logger.Trace("Getting pd2 directory...")
-    _PD2Directory = SteamUtils.GetGamePath(SteamLibraryFolders, 218620, "PAYDAY 2", "payday2_win32_release.exe")
+    _PD2Directory = SteamUtils.GetGamePath(SteamLibraryFolders, PD2_APPID, PD2_FOLDER, PD2_EXE)
     Logger.Trace(PD2Directory)
 
     Logger.Trace("Getting mods directory...")
@@ -105,14 +105,14 @@ Public Class Application
   ''' directory.
   ''' </summary>
   Private Sub InitLogFiles()
-    If Not Directory.Exists("logs") Then
-      Directory.CreateDirectory("logs")
+    If Not Directory.Exists(LOGS_FOLDER) Then
+      Directory.CreateDirectory(LOGS_FOLDER)
     End If
 
     Dim ErrorLogFileTarget = New FileTarget With {
       .Name = "ErrorLogFileTarget",
       .Layout = "${date:universalTime=False:format=yyyy-MM-dd HH\:mm\:ss} :: ${level:uppercase=true} :: ${message}${newline}${callsite}-${callsite-linenumber}${newline}${stacktrace}",
-      .FileName = Path.Combine("logs", "error.log")
+      .FileName = Path.Combine(LOGS_FOLDER, LOGS_NAME_ERROR)
     }
 
     ' The async wrappers move file writes off the logging thread.
@@ -128,7 +128,7 @@ Public Class Application
     Dim TraceLogFileTarget = New FileTarget With {
       .Name = "TraceLogFileTarget",
       .Layout = "${date:universalTime=False:format=yyyy-MM-dd HH\:mm\:ss} :: ${level:uppercase=true} :: ${message}",
-      .FileName = Path.Combine("logs", "trace.log")
+      .FileName = Path.Combine(LOGS_FOLDER, LOGS_NAME_TRACE)
     }
 
     Dim AsyncTraceLogFileTarget = New AsyncTargetWrapper With {
@@ -147,7 +147,7 @@ Public Class Application
   ''' </summary>
   Private Sub LoadConfigs()
     Try
-      _AppConfig = JsonConvert.DeserializeObject(Of AppConfig)(File.ReadAllText(Path.Combine("configs", "app.json")))
+      _AppConfig = JsonConvert.DeserializeObject(Of AppConfig)(File.ReadAllText(Path.Combine(CONFIG_FOLDER, CONFIG_NAME_APP)))
     Catch ex As Exception
       Logger.Warn(ex)
     End Try
@@ -156,7 +156,7 @@ Public Class Application
     End If
 
     Try
-      _GitConfig = JsonConvert.DeserializeObject(Of GitConfig)(File.ReadAllText(Path.Combine("configs", "git.json")))
+      _GitConfig = JsonConvert.DeserializeObject(Of GitConfig)(File.ReadAllText(Path.Combine(CONFIG_FOLDER, CONFIG_NAME_GIT)))
     Catch ex As Exception
       Logger.Warn(ex)
     End Try
@@ -166,14 +166,14 @@ Public Class Application
   End Sub
 
   Private Sub SaveConfigs()
-    If Not Directory.Exists("configs") Then
-      Directory.CreateDirectory("configs")
+    If Not Directory.Exists(CONFIG_FOLDER) Then
+      Directory.CreateDirectory(CONFIG_FOLDER)
     End If
 
     Try
       ' Each file is written in its own Try, so a failed app.json write does not prevent saving
       ' git.json.
-      File.WriteAllText(Path.Combine("configs", "app.json"), JsonConvert.SerializeObject(_AppConfig, Formatting.Indented))
+      File.WriteAllText(Path.Combine(CONFIG_FOLDER, CONFIG_NAME_APP), JsonConvert.SerializeObject(_AppConfig, Formatting.Indented))
     Catch ex As Exception
       Logger.Warn(ex)
     End Try
@@ -187,7 +187,7 @@ Public Class Application
     Next
 
     Try
-      File.WriteAllText(Path.Combine("configs", "git.json"), JsonConvert.SerializeObject(_GitConfig, Formatting.Indented))
+      File.WriteAllText(Path.Combine(CONFIG_FOLDER, CONFIG_NAME_GIT), JsonConvert.SerializeObject(_GitConfig, Formatting.Indented))
     Catch ex As Exception
       Logger.Warn(ex)
     End Try

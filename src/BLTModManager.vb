@@ -289,7 +289,7 @@ Partial Public Class BLTModManager
 					' Dependencies carry only an identifier, so they default to the public
 					' download service URLs. If the identifier is already managed with other URLs,
 					' those are replaced by these and the entry is rechecked.
-					AddManagedUpdate(dependency, New BLTUpdate(GameDirectory, ModsDirectory, TempDirectory, DownloadsDirectory, dependency, $"https://api.paydaymods.com/updates/retrieve/?mod[0]={Uri.EscapeDataString(dependency)}", $"https://download.paydaymods.com/download/latest/{Uri.EscapeDataString(dependency)}"), bltMod, True)
+					AddManagedUpdate(dependency, New BLTUpdate(GameDirectory, ModsDirectory, TempDirectory, DownloadsDirectory, dependency, $"{UPDATES_API_PATH}{Uri.EscapeDataString(dependency)}", $"{UPDATES_DOWNLOAD_URL}{Uri.EscapeDataString(dependency)}"), bltMod, True)
 				Next
 			End If
 		Catch e As Threading.ThreadAbortException

@@ -31,8 +31,8 @@ Public Class BLTModUpdateInfo
         _Identifier = updateJSON.Identifier
         _Name = If(updateJSON.DisplayName, modDirectory)
         ' Without host URLs, falls back to the default update service built from the identifier.
-        _RequestURL = If(updateJSON.Host?.Meta, $"https://api.paydaymods.com/updates/retrieve/?mod[0]={updateJSON.Identifier}")
-        _DownloadURL = If(updateJSON.Host?.Download, $"https://download.paydaymods.com/download/latest/{Identifier}")
+        _RequestURL = If(updateJSON.Host?.Meta, $"{UPDATES_API_PATH}{updateJSON.Identifier}")
+        _DownloadURL = If(updateJSON.Host?.Download, $"{UPDATES_DOWNLOAD_URL}{Identifier}")
         ' Main update only when the entry names neither a hash file nor an install location of its
         ' own.
         _IsMainUpdate = (updateJSON.HashFile Is Nothing AndAlso updateJSON.InstallDir Is Nothing AndAlso updateJSON.InstallFolder Is Nothing)

@@ -242,13 +242,13 @@ Public Class MainWindow
 
     Private Sub BtnLaunchPD2_Click(sender As Object, e As RoutedEventArgs) Handles BtnLaunchPD2.Click
         Try
-            Dim PayDay2Launcher = IO.Path.Combine(My.Application.SteamDirectory, "steam.exe")
+            Dim PayDay2Launcher = IO.Path.Combine(My.Application.SteamDirectory, STEAM_EXE)
             ' -applaunch takes a Steam app id, and steam.exe then starts the game through the
             ' Steam client. A missing Steam directory or executable makes Process.Start throw,
             ' which is logged.
-            Dim PayDay2Args = $"-applaunch {218620}"
+            Dim PayDay2Args = $"-applaunch {PD2_APPID}"
 
-            Logger.Info($"Launching {"PAYDAY 2"}...")
+            Logger.Info($"Launching {PD2_FOLDER}...")
             Logger.Trace($"{PayDay2Launcher} {PayDay2Args}")
             Process.Start(PayDay2Launcher, PayDay2Args)
         Catch ex As Exception
