@@ -11,8 +11,7 @@ Module EnumExtensions
         If name IsNot Nothing Then
             Dim fieldInfo As FieldInfo = enumType.GetField(name)
             If fieldInfo IsNot Nothing Then
-                Dim attr As DescriptionAttribute = Nothing
-                attr = TryCast(Attribute.GetCustomAttribute(fieldInfo, GetType(DescriptionAttribute)), DescriptionAttribute)
+                Dim attr As DescriptionAttribute = TryCast(Attribute.GetCustomAttribute(fieldInfo, GetType(DescriptionAttribute)), DescriptionAttribute)
                 If attr IsNot Nothing Then
                     Return attr.Description
                 End If

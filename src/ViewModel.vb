@@ -13,15 +13,10 @@ Public MustInherit Class ViewModel
     ''' Returns True if it changed. For collections this is reference equality.
     ''' </summary>
     Protected Function SetField(Of T)(ByRef field As T, value As T, propertyName As String) As Boolean
-        Dim ReturnValue As Boolean
-        If EqualityComparer(Of T).Default.Equals(field, value) Then
-            ReturnValue = False
-        Else
-            field = value
-            OnPropertyChanged(propertyName)
-            ReturnValue = True
-        End If
-        Return ReturnValue
+        If EqualityComparer(Of T).Default.Equals(field, value) Then Return False
+        field = value
+        OnPropertyChanged(propertyName)
+        Return True
     End Function
 
     Protected Overridable Sub OnPropertyChanged(ByVal propertyName As String)

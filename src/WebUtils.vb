@@ -11,11 +11,8 @@ Public Class WebUtils
         Request.Timeout = timeout
         Request.UserAgent = "BLTModUpdater"
 
-        Dim Text As String
-        Using Stream As IO.StreamReader = New IO.StreamReader(CType(Request.GetResponse(), Net.HttpWebResponse).GetResponseStream(), System.Text.Encoding.UTF8)
-            Text = Stream.ReadToEnd
+        Using Stream As IO.StreamReader = New IO.StreamReader(Request.GetResponse().GetResponseStream(), System.Text.Encoding.UTF8)
+            Return Stream.ReadToEnd
         End Using
-
-        Return Text
     End Function
 End Class

@@ -84,28 +84,25 @@ Public Class MainWindow
                         ' Cache sorting information for all grids.
                         For iCol = 0 To GridInstalledMods.Columns.Count - 1
                             Dim column As DataGridColumn = GridInstalledMods.Columns(iCol)
-                            Dim iColumn As Integer = iCol
 
                             If column.SortDirection.HasValue Then
-                                LastModsSorting = New SortingInfo(iColumn, column.SortDirection.GetValueOrDefault())
+                                LastModsSorting = New SortingInfo(iCol, column.SortDirection.GetValueOrDefault())
                             End If
                         Next
 
                         For iCol = 0 To GridBLTUpdates.Columns.Count - 1
                             Dim column As DataGridColumn = GridBLTUpdates.Columns(iCol)
-                            Dim iColumn As Integer = iCol
 
                             If column.SortDirection.HasValue Then
-                                LastBLTUpdatesSorting = New SortingInfo(iColumn, column.SortDirection.GetValueOrDefault())
+                                LastBLTUpdatesSorting = New SortingInfo(iCol, column.SortDirection.GetValueOrDefault())
                             End If
                         Next
 
                         For iCol = 0 To GridGitRepositories.Columns.Count - 1
                             Dim column As DataGridColumn = GridGitRepositories.Columns(iCol)
-                            Dim iColumn As Integer = iCol
 
                             If column.SortDirection.HasValue Then
-                                LastGitRepositoriesSorting = New SortingInfo(iColumn, column.SortDirection.GetValueOrDefault())
+                                LastGitRepositoriesSorting = New SortingInfo(iCol, column.SortDirection.GetValueOrDefault())
                             End If
                         Next
                     End Sub,
