@@ -160,9 +160,9 @@ Partial Public Class BLTModManager
 			' repository is not checked again for each extra mod.
 			Dim notify = AddManagedGitRepo(repo, False)
 
-			Dim repoT = ManagedGitRepos(repo.Path)
+			Dim storedRepo = ManagedGitRepos(repo.Path)
 
-			If Not repoT.RelatedMods.ContainsKey(bltMod.Directory) Then repoT.RelatedMods.Add(bltMod.Directory, bltMod.Name)
+			If Not storedRepo.RelatedMods.ContainsKey(bltMod.Directory) Then storedRepo.RelatedMods.Add(bltMod.Directory, bltMod.Name)
 
 			If notify Then CheckForUpdate(repo)
 		Catch e As Threading.ThreadAbortException
@@ -183,33 +183,33 @@ Partial Public Class BLTModManager
 
 			' Always work on the stored entry. A later caller with the same identifier only
 			' updates its Path, IsDir and URLs, and a changed URL forces a recheck.
-			Dim updateT = ManagedUpdates(identifier)
-			Dim notify2 As Boolean = False
+			Dim storedUpdate = ManagedUpdates(identifier)
+			Dim urlChanged As Boolean = False
 			If Not notify Then
 				If update.Path IsNot Nothing Then
-					updateT.Path = update.Path
-					updateT.IsDir = update.IsDir
+					storedUpdate.Path = update.Path
+					storedUpdate.IsDir = update.IsDir
 				End If
 
-				If Not update.RequestURL.Equals(updateT.RequestURL) Then
-					updateT.RequestURL = update.RequestURL
-					notify2 = True
+				If Not update.RequestURL.Equals(storedUpdate.RequestURL) Then
+					storedUpdate.RequestURL = update.RequestURL
+					urlChanged = True
 				End If
 
-				If Not update.DownloadURL.Equals(updateT.DownloadURL) Then
-					updateT.DownloadURL = update.DownloadURL
-					notify2 = True
+				If Not update.DownloadURL.Equals(storedUpdate.DownloadURL) Then
+					storedUpdate.DownloadURL = update.DownloadURL
+					urlChanged = True
 				End If
 			End If
 
-			If Not updateT.RelatedMods.ContainsKey(bltMod.Directory) Then updateT.RelatedMods.Add(bltMod.Directory, bltMod.Name)
+			If Not storedUpdate.RelatedMods.ContainsKey(bltMod.Directory) Then storedUpdate.RelatedMods.Add(bltMod.Directory, bltMod.Name)
 
 			' Once any mod lists the identifier as a dependency, the entry stays Required. Nothing
 			' here clears it.
-			If isDependency Then updateT.Required = True
+			If isDependency Then storedUpdate.Required = True
 
 			' Checked last, so the result reaches every related mod, including the one just added.
-			If notify OrElse notify2 Then CheckForUpdate(updateT)
+			If notify OrElse urlChanged Then CheckForUpdate(storedUpdate)
 		Catch e As Threading.ThreadAbortException
 
 		Catch ex As Exception
@@ -311,10 +311,10 @@ Partial Public Class BLTModManager
 				Next
 				Logger.Info($"Loaded {bltMod.Name}.")
 			ElseIf Not bltMod.ModTxtExists Then
-				Dim pathT As String = Path.Combine(ModsDirectory, bltMod.Directory)
-				If InstalledMods.ContainsKey(pathT) Then
-					InstalledMods.Remove(pathT)
-					Logger.Info($"{pathT} got removed.")
+				Dim modPath As String = Path.Combine(ModsDirectory, bltMod.Directory)
+				If InstalledMods.ContainsKey(modPath) Then
+					InstalledMods.Remove(modPath)
+					Logger.Info($"{modPath} got removed.")
 				End If
 			End If
 		Catch e As Threading.ThreadAbortException

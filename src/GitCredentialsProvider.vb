@@ -34,9 +34,9 @@ Partial Public Class GitCredentialsProvider : Inherits ThreadedViewModel
             Dim currentCredentials As New UsernamePasswordCredentials With {.Username = My.Application.GitConfig.GitName, .Password = String.Empty}
 
             If Me.CredentialsCache.ContainsKey(url) Then
-                Dim cachedReturnValue = Me.CredentialsCache(url)
-                currentCredentials.Username = cachedReturnValue.Username
-                currentCredentials.Password = cachedReturnValue.Password
+                Dim cachedCredentials = Me.CredentialsCache(url)
+                currentCredentials.Username = cachedCredentials.Username
+                currentCredentials.Password = cachedCredentials.Password
             Else
                 ' libgit2 calls this on the thread that fetches, often a worker thread, so the dialog
                 ' is made and shown on the UI thread.
@@ -92,8 +92,6 @@ Partial Public Class GitCredentialsProvider : Inherits ThreadedViewModel
 #Region "declarations"
 
     Private Shared ReadOnly Logger As Logger = LogManager.GetCurrentClassLogger()
-    Private ReadOnly AsyncQueue As Queue(Of Action)
-    Private ReadOnly SyncObject As Object
 
     Private _CredentialsCache As New ObservableConcurrentDictionary(Of String, GitCredentials)
     Private _CredentialsHandler As New CredentialsHandler(AddressOf Me.CredentialsHandler_Callback)

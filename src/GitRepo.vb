@@ -138,15 +138,15 @@ Public Class GitRepo : Inherits ViewModel
             If Me.UpdateState.Equals(GitRepoState.UpdateAvailable) Then
                 Using repo As New Repository(Me.Path)
                     Logger.Trace($"Pulling from remote repo: {repo.Head.TrackedBranch.FriendlyName}")
-                    Dim _GitName As String = My.Application.GitConfig.GitName
-                    Dim _GitMail As String = My.Application.GitConfig.GitMail
+                    Dim gitName As String = My.Application.GitConfig.GitName
+                    Dim gitMail As String = My.Application.GitConfig.GitMail
 
-                    If (String.IsNullOrEmpty(_GitName)) Or (String.IsNullOrEmpty(_GitMail)) Then
+                    If (String.IsNullOrEmpty(gitName)) Or (String.IsNullOrEmpty(gitMail)) Then
                         Logger.Error($"Personal data for git not set in settings.")
                         Return False
                     End If
 
-                    Dim pull As MergeResult = GitUtils.Pull(CredentialsHandler, repo, _GitName, _GitMail)
+                    Dim pull As MergeResult = GitUtils.Pull(CredentialsHandler, repo, gitName, gitMail)
                     Select Case pull.Status
                         Case MergeStatus.Conflicts : Logger.Warn($"Repo {Me.Path} in a conflicted state by merge. please merge/commit manually") : Return False
                         Case MergeStatus.FastForward : Logger.Info($"Performed fast-forward merge.")
